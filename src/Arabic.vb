@@ -316,7 +316,7 @@ Public Class Arabic
         str = str.Replace("Azhar", "ازهر")
 
         str = str.Replace("T" & DotB & "a" & Macron & "ha" & Macron, "طه")
-        str = str.Replace("Yāsīn", "يس")
+        str = str.Replace("Ya" & Macron & "si" & Macron & "n", "يس")
 
         str = str.Replace("iyat al-", "ية ال")
         str = str.Replace("iyat ", " يت")
