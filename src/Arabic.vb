@@ -39,7 +39,7 @@ Public Class Arabic
         Str = Str.Replace("bill" & Macron & "ah", "بالله")
         Str = Str.Replace("lill" & Macron & "ah", "لله")
 
-        Str = Str.Replace("Ra.hm" & Macron & "an", "رحمن")
+        Str = Str.Replace("Ra" & DotB & "hm" & Macron & "an", "رحمن")
 
         Str = Str.Replace("h" & Macron & "adh" & Macron & "a", "هذا")
         Str = Str.Replace("h" & Macron & "adhihi", "هذه")
@@ -52,7 +52,7 @@ Public Class Arabic
 
 
         Str = Str.Replace("iyat al-", "ية ال")
-        Str = Str.Replace("iyat ", " يت")
+        Str = Str.Replace("iyat ", "يت ")
 
         Str = Str.Replace("ab" & Macron & "u", "ابو")
 
@@ -71,14 +71,12 @@ Public Class Arabic
         Str = Str.Replace("al-u", "الا")
 
         Str = Str.Replace("mi" & Alif & "ah", "مائة")
-        Str = Str.Replace("mi" & Alif & "at ", " مائة")
-        Str = Str.Replace("mi" & Alif & "at ", " مائة")
+        Str = Str.Replace("mi" & Alif & "at ", "مائة ")
+        Str = Str.Replace("mi" & Alif & "at ", "مائة ")
         Str = Str.Replace(Alif & Macron & "iyah", "ئية")
-        Str = Str.Replace(Alif & Macron & "iyat ", " ئية")
+        Str = Str.Replace(Alif & Macron & "iyat ", "ئية ")
         Str = Str.Replace(Macron & "iyah", "ية ")
         Str = Str.Replace(Macron & "iyat ", "ية  ")
-        Str = Str.Replace(Macron & "iy", "ي")
-        Str = Str.Replace(Macron & "i", "ي")
         Str = Str.Replace("al-", "ال")
 
         Str = Str.Replace(Ayn & "a", "ع")
@@ -105,6 +103,8 @@ Public Class Arabic
         Str = Str.Replace(" " & Macron & "i", " اي")
         Str = Str.Replace("-" & Macron & "i", "اي")
         Str = Str.Replace(Macron & "I ", "اي")
+        Str = Str.Replace(Macron & "iy", "ي")
+        Str = Str.Replace(Macron & "i", "ي")
         Str = Str.Replace("i" & Alif & "", "ئ")
         Str = Str.Replace(Alif & "i", "ئ")
         Str = Str.Replace("-i", "ا")
@@ -183,7 +183,7 @@ Public Class Arabic
             Str = Str.Replace("tt", "تّ")
             Str = Str.Replace("thth", "ثّ")
             Str = Str.Replace("jj", "جّ")
-            Str = Str.Replace("h" & DotB & "h" & DotB, "حّ")
+            Str = Str.Replace(DotB & "h" & DotB & "h", "حّ")
             Str = Str.Replace("khkh", "خّ")
             Str = Str.Replace("dd", "دّ")
             Str = Str.Replace("dhdh", "ذّ")
@@ -191,10 +191,10 @@ Public Class Arabic
             Str = Str.Replace("zz", "زّ")
             Str = Str.Replace("ss", "سّ")
             Str = Str.Replace("shsh", "شّ")
-            Str = Str.Replace("s" & DotB & "s" & DotB, "صّ")
-            Str = Str.Replace("d" & DotB & "d" & DotB, "ضّ")
-            Str = Str.Replace("t" & DotB & "t" & DotB, "طّ")
-            Str = Str.Replace("z" & DotB & "z" & DotB, "ظّ")
+            Str = Str.Replace(DotB & "s" & DotB & "s", "صّ")
+            Str = Str.Replace(DotB & "d" & DotB & "d", "ضّ")
+            Str = Str.Replace(DotB & "t" & DotB & "t", "طّ")
+            Str = Str.Replace(DotB & "z" & DotB & "z", "ظّ")
 
         Else
             ' done for tashkil caused to false
@@ -202,7 +202,7 @@ Public Class Arabic
             Str = Str.Replace("tt", "ت")
             Str = Str.Replace("thth", "ث")
             Str = Str.Replace("jj", "ج")
-            Str = Str.Replace("h" & DotB & "h" & DotB, "ح")
+            Str = Str.Replace(DotB & "h" & DotB & "h", "ح")
             Str = Str.Replace("khkh", "خ")
             Str = Str.Replace("dd", "د")
             Str = Str.Replace("dhdh", "ذ")
@@ -210,10 +210,10 @@ Public Class Arabic
             Str = Str.Replace("zz", "ز")
             Str = Str.Replace("ss", "س")
             Str = Str.Replace("shsh", "ش")
-            Str = Str.Replace("s" & DotB & "s" & DotB, "ص")
-            Str = Str.Replace("d" & DotB & "d" & DotB, "ض")
-            Str = Str.Replace("t" & DotB & "t" & DotB, "ط")
-            Str = Str.Replace("z" & DotB & "z" & DotB, "ظ")
+            Str = Str.Replace(DotB & "s" & DotB & "s", "ص")
+            Str = Str.Replace(DotB & "d" & DotB & "d", "ض")
+            Str = Str.Replace(DotB & "t" & DotB & "t", "ط")
+            Str = Str.Replace(DotB & "z" & DotB & "z", "ظ")
             Str = Str.Replace(Ayn & Ayn, "ع")
             Str = Str.Replace("ghgh", "غ")
             Str = Str.Replace("ff", "ف")
@@ -228,18 +228,20 @@ Public Class Arabic
         End If
 
 
-        ' An underdot may appear on either side of its letter, so both orders are accepted.
-        Str = Str.Replace("d" & DotB, "ض")
-        Str = Str.Replace("h" & DotB, "ح")
-        Str = Str.Replace("s" & DotB, "ص")
-        Str = Str.Replace("t" & DotB, "ط")
-        Str = Str.Replace("z" & DotB, "ظ")
-
+        ' An underdot may appear on either side of its letter, so both orders are accepted. The
+        ' MARC-8 order, with the marker first, is tried first, so that a plain letter before an
+        ' underdotted one is left alone.
         Str = Str.Replace(DotB & "d", "ض")
         Str = Str.Replace(DotB & "h", "ح")
         Str = Str.Replace(DotB & "s", "ص")
         Str = Str.Replace(DotB & "t", "ط")
         Str = Str.Replace(DotB & "z", "ظ")
+
+        Str = Str.Replace("d" & DotB, "ض")
+        Str = Str.Replace("h" & DotB, "ح")
+        Str = Str.Replace("s" & DotB, "ص")
+        Str = Str.Replace("t" & DotB, "ط")
+        Str = Str.Replace("z" & DotB, "ظ")
 
         ' Digraphs are replaced before single letters, so that "sh" is not read as s followed by
         ' h.
@@ -319,7 +321,7 @@ Public Class Arabic
         str = str.Replace("Ya" & Macron & "si" & Macron & "n", "يس")
 
         str = str.Replace("iyat al-", "ية ال")
-        str = str.Replace("iyat ", " يت")
+        str = str.Replace("iyat ", "يت ")
 
         str = str.Replace("billa" & Macron & "h", "بالله")
         str = str.Replace("lilla" & Macron & "h", "لله")
@@ -338,19 +340,22 @@ Public Class Arabic
 
         str = str.ToLower
 
+        ' A long vowel after the article is left to the rules below, as in MARC8, where its mark
+        ' comes first and the three rules that follow cannot take it.
+        str = str.Replace("al-a" & Macron, "ال" & "a" & Macron)
+        str = str.Replace("al-i" & Macron, "ال" & "i" & Macron)
+        str = str.Replace("al-u" & Macron, "ال" & "u" & Macron)
         str = str.Replace("al-i", "الا")
         str = str.Replace("al-a", "الا")
         str = str.Replace("al-u", "الا")
 
         str = str.Replace("mi" & Alif & "ah", "مائة")
-        str = str.Replace("mi" & Alif & "at ", " مائة")
-        str = str.Replace("mi" & Alif & "at ", " مائة")
+        str = str.Replace("mi" & Alif & "at ", "مائة ")
+        str = str.Replace("mi" & Alif & "at ", "مائة ")
         str = str.Replace(Alif & "i" & Macron & "yah", "ئية")
-        str = str.Replace(Alif & "i" & Macron & "yat ", " ئية")
+        str = str.Replace(Alif & "i" & Macron & "yat ", "ئية ")
         str = str.Replace("i" & Macron & "yah", "ية ")
         str = str.Replace("i" & Macron & "yat ", "ية  ")
-        str = str.Replace("i" & Macron & "y", "ي")
-        str = str.Replace("i" & Macron, "ي")
         str = str.Replace("al-", "ال")
 
         str = str.Replace(Ayn & "A", "ع")
@@ -374,6 +379,8 @@ Public Class Arabic
         str = str.Replace(" i" & Macron, " اي")
         str = str.Replace("-i" & Macron, "اي")
         str = str.Replace("I" & Macron & " ", "اي")
+        str = str.Replace("i" & Macron & "y", "ي")
+        str = str.Replace("i" & Macron, "ي")
         str = str.Replace("i" & Alif, "ئ")
         str = str.Replace(Alif & "i", "ئ")
         str = str.Replace("-i", "ا")
@@ -396,8 +403,8 @@ Public Class Arabic
         str = str.Replace(" u", " ا")
         str = str.Replace("U", "ا")
 
-        str = str.Replace("a" & Macron & Alif & "a", "اء")
         str = str.Replace("a" & Macron & Alif & "a" & Macron, "اءا")
+        str = str.Replace("a" & Macron & Alif & "a", "اء")
         str = str.Replace("y" & Alif & "a" & Macron, "يئا")
         str = str.Replace("y" & Alif & "a", "يئ")
         str = str.Replace("w" & Alif & "a" & Macron, "وؤا")
