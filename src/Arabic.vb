@@ -105,7 +105,7 @@ Public Class Arabic
         Str = Str.Replace(Macron & "I ", "اي")
         Str = Str.Replace(Macron & "iy", "ي")
         Str = Str.Replace(Macron & "i", "ي")
-        Str = Str.Replace("i" & Alif & "", "ئ")
+        Str = Str.Replace("i" & Alif, "ئ")
         Str = Str.Replace(Alif & "i", "ئ")
         Str = Str.Replace("-i", "ا")
         Str = Str.Replace(" i", " ا")
@@ -115,15 +115,15 @@ Public Class Arabic
         Str = Str.Replace(Macron & "u" & Alif & "a", "وء")
         Str = Str.Replace(Alif & Macron & "u", "ؤو")
 
-        Str = Str.Replace(" u" & Alif & "", " اؤ")
-        Str = Str.Replace("-u" & Alif & "", "اؤ")
-        Str = Str.Replace("U" & Alif & "", "اؤ")
+        Str = Str.Replace(" u" & Alif, " اؤ")
+        Str = Str.Replace("-u" & Alif, "اؤ")
+        Str = Str.Replace("U" & Alif, "اؤ")
 
         Str = Str.Replace(" " & Macron & "u", " او")
         Str = Str.Replace("-" & Macron & "u", "او")
         Str = Str.Replace(Macron & "U", "او")
         Str = Str.Replace(Macron & "u", "و")
-        Str = Str.Replace("u" & Alif & "", "ؤ")
+        Str = Str.Replace("u" & Alif, "ؤ")
         Str = Str.Replace(Alif & "u", "ؤ")
         Str = Str.Replace("-u", "ا")
         Str = Str.Replace(" u", " ا")
@@ -146,7 +146,7 @@ Public Class Arabic
         Str = Str.Replace("ah ", "ة ")
         Str = Str.Replace("at ", "ة ")
 
-        Str = Str.Replace("a" & Alif & "", "أ")
+        Str = Str.Replace("a" & Alif, "أ")
         Str = Str.Replace(Alif & "a", "أ")
         Str = Str.Replace("-a", "ا")
         Str = Str.Replace(" a", " ا")
@@ -154,7 +154,7 @@ Public Class Arabic
         Str = Str.Replace(Alif & "âa", "أى")
         Str = Str.Replace("âa", "ى")
         ' An alif marker left after the seated forms above becomes a standalone hamza.
-        Str = Str.Replace(Alif & "", "ء")
+        Str = Str.Replace(Alif, "ء")
 
         ' These must run before the doubling rules, or "hh" would be read as a doubled ha instead
         ' of a digraph followed by ha.
