@@ -47,8 +47,8 @@ Public Class Arabic
 
         Str = Str.Replace(Ayn & "amr", "عمرو")
 
-        Str = Str.Replace("òTåahåa", "طه")
-        Str = Str.Replace("Yåasåin", "يس")
+        Str = Str.Replace(DotB & "T" & Macron & "ah" & Macron & "a", "طه")
+        Str = Str.Replace("Y" & Macron & "as" & Macron & "in", "يس")
 
 
         Str = Str.Replace("iyat al-", "ية ال")
@@ -151,8 +151,8 @@ Public Class Arabic
         Str = Str.Replace("-a", "ا")
         Str = Str.Replace(" a", " ا")
         Str = Str.Replace("A", "ا")
-        Str = Str.Replace(Alif & "âa", "أى")
-        Str = Str.Replace("âa", "ى")
+        Str = Str.Replace(Alif & Acute & "a", "أى")
+        Str = Str.Replace(Acute & "a", "ى")
         ' An alif marker left after the seated forms above becomes a standalone hamza.
         Str = Str.Replace(Alif, "ء")
 
