@@ -197,7 +197,7 @@ Public Class Arabic
             Str = Str.Replace(DotB & "z" & DotB & "z", "ظّ")
 
         Else
-            ' done for tashkil caused to false
+            ' Without tashkil, a doubled consonant is written once, with no shadda.
             Str = Str.Replace("bb", "ب")
             Str = Str.Replace("tt", "ت")
             Str = Str.Replace("thth", "ث")
@@ -312,7 +312,7 @@ Public Class Arabic
         str = str.Replace(uMacron, Macron)
         str = str.Replace(uDotB, DotB)
         str = str.Replace(uSoftSign, SoftSign)
-        ' end any conversion of uniform to MARC8
+        ' From here on, the marks are MARC-8 markers, as in MARC8.
 
         str = str.Replace("Alla" & Macron & "h", "الله")
         str = str.Replace("Azhar", "ازهر")
